@@ -3,6 +3,9 @@ Imports System.Reflection
 Imports System.Threading
 Imports Xunit
 
+' The tests share one display and end every ProjectKH: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ClickTests
     <Fact>
     Public Sub Click_StepsTheProgressBar()
