@@ -90,6 +90,7 @@ Public Class autoupdate
             MsgBox(ex.Message)
             Application.DoEvents()
         End Try
+        WNetCancelConnection2("Z:", 1, True)
         Me.Close()
     End Sub
     Private Sub autoupdate_Click(sender As Object, e As EventArgs) Handles MyBase.Click
@@ -101,6 +102,7 @@ Public Class autoupdate
         Dim myProcess As Process() = Process.GetProcessesByName("ProjectKH")
         For i = 0 To myProcess.Length - 1
             myProcess(i).Kill()
+            myProcess(i).WaitForExit()
         Next
     End Sub
     Private Sub autoupdate_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
