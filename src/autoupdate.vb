@@ -17,17 +17,17 @@ Public Class autoupdate
     Private Sub autoupdate_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Dim i As Integer
         Dim StrTime As String = ""
-        Dim NetDiskIng As NETRESOURCE() '声明一个对象数组NetDisk()
+        Dim NetDisk As NETRESOURCE() '声明一个对象数组NetDisk()
         Dim newMD As Date
         Dim oldMd As Date
-        ReDim NetDiskIng(1) '重新定义数组大小为2
+        ReDim NetDisk(1) '重新定义数组大小为2
         KillProcess()
-        NetDiskIng(0).dwType = 1 '设置资源的类型
-        NetDiskIng(0).lpLocalName = "Z:" '驱动器号
+        NetDisk(0).dwType = 1 '设置资源的类型
+        NetDisk(0).lpLocalName = "Z:" '驱动器号
         '设置远程名
-        NetDiskIng(0).lpRemoteName = "\\updateserver.example\ERP\Client\Bin"
+        NetDisk(0).lpRemoteName = "\\updateserver.example\ERP\Client\Bin"
         WNetCancelConnection2("Z:", 0, True)
-        i = WNetAddConnection2(NetDiskIng, "", "User", 1)
+        i = WNetAddConnection2(NetDisk, "", "User", 1)
         Application.DoEvents()
         Try
             Me.Focus()
