@@ -16,7 +16,6 @@ Public Class autoupdate
     Public Declare Function WNetCancelConnection2 Lib "mpr.dll" Alias "WNetCancelConnection2A" (ByVal lpName As String, ByVal dwFlags As Integer, ByVal fForce As Integer) As Integer
     Private Sub autoupdate_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Dim i As Integer
-        Dim StrTime As String = ""
         Dim NetDisk As NETRESOURCE() '声明一个对象数组NetDisk()
         Dim newMD As Date
         Dim oldMd As Date
@@ -31,8 +30,6 @@ Public Class autoupdate
         Application.DoEvents()
         Try
             Me.Focus()
-            Dim StrPath As String = Application.StartupPath
-            Dim StrMapPath As String = "Z:\"
             If File.Exists("Z:\list.dat") Then
                 i = 0
                 pbMain.Minimum = 0
